@@ -180,6 +180,7 @@ Public Class BraroLorLoad
         ''' True.
         ''' </summary>
         Public Shared Sub SHPExport_byLayer(LayerNames As String, GeomType As TORTERIOGisDataset.TORTERIOGisGeomTypes, ExportFileName As String, ExportFileOverwrite As Boolean)
+            Dim MsgFrom As Long = MessagesLastID(MsgTypes.All)
             Dim result As Boolean = True
             Dim vShpName As String = ""
 
@@ -290,6 +291,7 @@ Public Class BraroLorLoad
             End If
 
             AcSendCommandPrompt()
+            If MsgFrom < MessagesLastID(MsgTypes.All) Then MessagesShow(MsgFrom, MsgTypes.All, Nothing)
         End Sub
 
 
@@ -298,6 +300,7 @@ Public Class BraroLorLoad
         ''' SHPExport_byLayer, except that only the main file is deleted on overwrite.
         ''' </summary>
         Public Shared Sub SHPExport_HMapPoints(ExportFileName As String, ByRef HMapPointData As Object(), ExportFileOverwrite As Boolean)
+            Dim MsgFrom As Long = MessagesLastID(MsgTypes.All)
             Dim result As Boolean = True
             Dim vShpName As String = ""
 
@@ -350,6 +353,7 @@ Public Class BraroLorLoad
             End If
 
             AcSendCommandPrompt()
+            If MsgFrom < MessagesLastID(MsgTypes.All) Then MessagesShow(MsgFrom, MsgTypes.All, Nothing)
         End Sub
     End Class
 End Class

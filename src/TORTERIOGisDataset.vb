@@ -102,7 +102,7 @@ Public Class TORTERIOGisDataset
         add = False
         Try
             If HMapPoints IsNot Nothing Then
-                If HMapPoints.GetUpperBound(0) > 0 Then
+                If HMapPoints.GetUpperBound(0) >= 0 Then
                     Call addDataColumn("PNR", GetType(String))
                     Call addDataColumn("KGNR", GetType(Integer))
                     Call addDataColumn("BLNAME", GetType(String))
@@ -277,7 +277,15 @@ Public Class TORTERIOGisDataset
                                         dsGisFeature.DataRow.EndEdit()
                                     End If
                                 Case TORTERIOGisGeomTypes.Polygon
-
+                                    If TypeOf rawEnt Is Curve Then
+                                        Dim dbCurve As Curve = rawEnt
+                                        Dim dsTopoLn As TORTERIOGisGeomLine = TORTERIOGisGeomLine.fromAcadEnt(dbCurve)
+                                        Dim dsGisFeature As Feature = pFeatureSet.AddFeature(
+                                                        New Feature(New Polygon(dsTopoLn.asDSTopoLine.Coordinates)))
+                                        dsGisFeature.DataRow.BeginEdit()
+                                        dsGisFeature.DataRow(ColName_LAYER) = dbCurve.Layer
+                                        dsGisFeature.DataRow.EndEdit()
+                                    End If
                                 Case Else
 
                             End Select
