@@ -219,9 +219,12 @@ Public Class TORTERIOGisDataset
                                                     ' so the key matches the created column. Tags that
                                                     ' reduce to the same name share one column, and the
                                                     ' later attribute overwrites the earlier value in
-                                                    ' this row.
+                                                    ' this row. A tag without allowed characters has no
+                                                    ' column, so its value is not written.
                                                     Dim attColName As String = createColumnName(attRef.Tag)
-                                                    dsGisFeature.DataRow(attColName) = attRef.TextString
+                                                    If attColName.Length > 0 Then
+                                                        dsGisFeature.DataRow(attColName) = attRef.TextString
+                                                    End If
                                                 End If
                                             Next AttReFID
                                         End If

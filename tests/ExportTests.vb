@@ -79,8 +79,9 @@ Public Class ExportTests
     Public Sub ShpExportDiv2_WritesBlocksAsPointsWithAttributeColumns()
         Add(New BlockReference With {.Name = "LAMP", .Position = P(5, 6)}, "Light")
         Dim tree = Add(New BlockReference With {.Name = "TREE", .Position = P(3, 4), .Rotation = Math.PI / 2}, "Green")
-        ' Tags are reduced to allowed characters and 10 of them; tags that reduce alike share a column.
-        For Each att In {("Species-Name#1", "Oak"), ("HEIGHT", "10"), ("HEIGHT!", "12")}
+        ' Tags are reduced to allowed characters and 10 of them; tags that reduce alike share a column,
+        ' and a tag with no allowed character gets none.
+        For Each att In {("Species-Name#1", "Oak"), ("HEIGHT", "10"), ("HEIGHT!", "12"), ("ÄÖÜ", "x")}
             tree.AttributeCollection.Add(New AttributeReference With {.Tag = att.Item1, .TextString = att.Item2}.ObjectId)
         Next
         Add(New DBPoint With {.Position = P(1, 1)}, "Green")
