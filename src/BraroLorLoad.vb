@@ -98,8 +98,6 @@ Public Class BraroLorLoad
 
             If vShpName.Trim.Length > 0 Then
                 Dim vDoc As Autodesk.AutoCAD.ApplicationServices.Document = AcadDocument_Current
-                Dim db As Autodesk.AutoCAD.DatabaseServices.Database = vDoc.Database
-                Dim tr As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Try
                     Try
                         Dim vSelection As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection
@@ -118,10 +116,6 @@ Public Class BraroLorLoad
                         MessageAdd("Error writing TestShp '" & vShpName & "´'.", "TORTERIO.BraroLor.BraroLorLoad.Commands.TORTERIOGis_ShpExportDiv", Nothing, MsgTypes.All, False, Nothing)
                     End Try
                 Finally
-                    If tr IsNot Nothing Then
-                        tr.Dispose()
-                        tr = Nothing
-                    End If
                     ' Inside Finally, so the command prompt comes back even when an exception
                     ' escapes. Only AutoCAD runtime exceptions are caught above.
                     AcSendCommandPrompt()
@@ -142,8 +136,6 @@ Public Class BraroLorLoad
             Dim vShpName As String = getShpName("")
             If vShpName.Trim.Length > 0 Then
                 Dim vDoc As Autodesk.AutoCAD.ApplicationServices.Document = AcadDocument_Current
-                Dim db As Autodesk.AutoCAD.DatabaseServices.Database = vDoc.Database
-                Dim tr As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Try
                     Try
                         Dim vSelection As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection
@@ -161,10 +153,6 @@ Public Class BraroLorLoad
                         MessageAdd("Error writing TestShp '" & vShpName & "´'.", "TORTERIO.BraroLor.BraroLorLoad.Commands.TORTERIOGis_ShpExportDiv", Nothing, MsgTypes.All, False, Nothing)
                     End Try
                 Finally
-                    If tr IsNot Nothing Then
-                        tr.Dispose()
-                        tr = Nothing
-                    End If
                     AcSendCommandPrompt()
                 End Try
             Else

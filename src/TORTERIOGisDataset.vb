@@ -7,7 +7,6 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 Imports TORTERIO.BraroLor.TORTERIOGisBase
 Imports TORTERIO.TORTERIOTools
 Imports DotSpatial.Data
-Imports DotSpatial.Projections
 Imports DotSpatial.Topology
 
 Public Class TORTERIOGisDataset
@@ -150,7 +149,7 @@ Public Class TORTERIOGisDataset
                 Dim acadDB As Database = Nothing
                 Dim acadTrans As Transaction = Nothing
                 Try
-                    Dim blnCreateAtts As Boolean = addDefaultAttributes()
+                    Call addDefaultAttributes()
                     ' All ids are read through the database of the first one, so they must all
                     ' come from the same drawing.
                     acadDB = AcadObjIDs(0).Database
@@ -376,7 +375,7 @@ Public Class TORTERIOGisDataset
         Dim iCount As Integer = 0
         For Each cTmp As Char In AttName
             If ColNameAllowedChars.Contains(cTmp) = True Then
-                createColumnName &= CStr(cTmp)
+                createColumnName &= cTmp
                 iCount += 1
             End If
             If iCount >= ColNameLengthMax Then Exit For
