@@ -314,8 +314,8 @@ Public Class TORTERIOGisDataset
     Public Function save(ByVal FileName As String, ByVal Overwrite As Boolean) As Boolean
         save = False
         Try
-            ' After Dispose the feature set is Nothing. The resulting exception is caught here
-            ' too, and the call returns False.
+            ' Only AutoCAD runtime exceptions are caught here. Any other, such as the one after
+            ' Dispose has cleared the feature set, reaches the caller.
             pFeatureSet.SaveAs(FileName, Overwrite)
             save = True
         Catch ex As Exception
