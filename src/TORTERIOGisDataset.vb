@@ -185,13 +185,13 @@ Public Class TORTERIOGisDataset
                                         If dbBlR.AttributeCollection IsNot Nothing AndAlso
                                            dbBlR.AttributeCollection.Count > 0 Then
                                             'first read all atts and then create columns
-                                            For Each AttReFID As ObjectId In dbBlR.AttributeCollection
-                                                If AttReFID.IsValid = True AndAlso
-                                                   AttReFID.IsErased = False Then
-                                                    Dim attRef As AttributeReference = acadTrans.GetObject(AttReFID, OpenMode.ForRead)
+                                            For Each AttRefID As ObjectId In dbBlR.AttributeCollection
+                                                If AttRefID.IsValid = True AndAlso
+                                                   AttRefID.IsErased = False Then
+                                                    Dim attRef As AttributeReference = acadTrans.GetObject(AttRefID, OpenMode.ForRead)
                                                     Call addDataColumn(attRef.Tag, GetType(String))
                                                 End If
-                                            Next AttReFID
+                                            Next AttRefID
                                         End If
                                         ' Columns are created before the feature is added. Rows
                                         ' already in the table get an empty value for any column
@@ -210,10 +210,10 @@ Public Class TORTERIOGisDataset
                                         dsGisFeature.DataRow(ColName_ROTATE) = dbBlR.Rotation / Math.PI * 180
                                         If dbBlR.AttributeCollection IsNot Nothing AndAlso
                                    dbBlR.AttributeCollection.Count > 0 Then
-                                            For Each AttReFID As ObjectId In dbBlR.AttributeCollection
-                                                If AttReFID.IsValid = True AndAlso
-                                           AttReFID.IsErased = False Then
-                                                    Dim attRef As AttributeReference = acadTrans.GetObject(AttReFID, OpenMode.ForRead)
+                                            For Each AttRefID As ObjectId In dbBlR.AttributeCollection
+                                                If AttRefID.IsValid = True AndAlso
+                                           AttRefID.IsErased = False Then
+                                                    Dim attRef As AttributeReference = acadTrans.GetObject(AttRefID, OpenMode.ForRead)
                                                     ' This is the same reduction addDataColumn applies,
                                                     ' so the key matches the created column. Tags that
                                                     ' reduce to the same name share one column, and the
@@ -225,7 +225,7 @@ Public Class TORTERIOGisDataset
                                                         dsGisFeature.DataRow(attColName) = attRef.TextString
                                                     End If
                                                 End If
-                                            Next AttReFID
+                                            Next AttRefID
                                         End If
                                         dsGisFeature.DataRow.EndEdit()
                                     ElseIf TypeOf rawEnt Is DBText Then
